@@ -8,7 +8,7 @@ Public Class SqlCeConnection
 
     Public Sub New(ByVal connectionString As String)
         Dim cadena As New DbConnectionStringBuilder() With {.ConnectionString = connectionString}
-        ' SQL Server Compact takes a backslash as the folder separator; SQLite opens no file it has to make.
+        ' SQL Server Compact takes a backslash as the folder separator, and its Open makes no missing file.
         Dim fichero As String = CStr(cadena("Data source")).Replace("\"c, IO.Path.DirectorySeparatorChar)
         Conexion = New SqliteConnection(New SqliteConnectionStringBuilder() With {.DataSource = fichero, .FailIfMissing = True}.ConnectionString)
     End Sub
