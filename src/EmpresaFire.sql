@@ -22,7 +22,7 @@ CREATE TABLE EXTINTORES (ID_Extintor INTEGER, ID_Cliente INTEGER, ID_Sucursal IN
 CREATE TABLE REMESASCLIENTES (ID_RemesaCliente INTEGER, ID_Remesa INTEGER, ID_Cliente INTEGER, ID_Sucursal INTEGER,
     Cod_Cliente TEXT, Cliente TEXT, Ruta TEXT, ID_Empleado INTEGER, Cod_Empleado TEXT, Empleado TEXT,
     CodSucursal TEXT, UsoExtintor TEXT, OrdenTrabajo INTEGER, EstadoOrden TEXT, Fecha_Orden TEXT, Observaciones TEXT,
-    Fecha_Realizado TEXT, Periodo TEXT, nImporte INTEGER, Situacion TEXT, ID_Operario2 INTEGER, Cod_Operario2 TEXT,
+    Fecha_Realizado TEXT, Periodo TEXT, nImporte REAL, Situacion TEXT, ID_Operario2 INTEGER, Cod_Operario2 TEXT,
     Operario2 TEXT);
 
 CREATE TABLE REM_EXTINTORES (ID_RemesaCliente INTEGER, ID_Extintor INTEGER, ID_Cliente INTEGER, NumPlaca TEXT,

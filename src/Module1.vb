@@ -401,7 +401,7 @@ Module Module1
             Case "RemesaCli"
                 cFechaRealizado = CStr(aListaDatos(14) + " 0:00:00")
                 cFechaAltaNueva = CStr(aListaDatos(16) + " 0:00:00")
-                Dim mImporte As Integer = 0
+                Dim mImporte As Decimal = 0
                 mImporte = aListaDatos(18)
                 cSQL = "INSERT INTO REMESASCLIENTES (ID_RemesaCliente, ID_Remesa, ID_Cliente,ID_Sucursal,Cod_Cliente," _
                     & "Cliente, Ruta, ID_Empleado, Cod_Empleado, Empleado, CodSucursal, UsoExtintor, OrdenTrabajo, " _
@@ -426,7 +426,7 @@ Module Module1
                     & aListaDatos(15) & "', '" _
                     & cFechaAltaNueva & "', '" _
                     & aListaDatos(17) & "', " _
-                    & mImporte & ", '" _
+                    & Str(mImporte) & ", '" _
                     & aListaDatos(19) & "', " _
                     & aListaDatos(20) & ", '" _
                     & aListaDatos(21) & "', '" _
@@ -641,8 +641,11 @@ Module Module1
         cConexion.Open()
         cComando = New SqlCeCommand(cSQL, cConexion)
 
-        nRegistros = cComando.ExecuteNonQuery()
-        cConexion.Close()
+        Try
+            nRegistros = cComando.ExecuteNonQuery()
+        Finally
+            cConexion.Close()
+        End Try
 
 
     End Sub
@@ -694,6 +697,12 @@ Module Module1
         cSQL = "DELETE FROM MARCAS"
         Dim cComando12 As SqlCeCommand = New SqlCeCommand(cSQL, cConexion)
         nRegistros = cComando12.ExecuteNonQuery()
+        cSQL = "DELETE FROM CONFIGURACION"
+        Dim cComando13 As SqlCeCommand = New SqlCeCommand(cSQL, cConexion)
+        nRegistros = cComando13.ExecuteNonQuery()
+        cSQL = "DELETE FROM EXT_LISTCOMBO"
+        Dim cComando14 As SqlCeCommand = New SqlCeCommand(cSQL, cConexion)
+        nRegistros = cComando14.ExecuteNonQuery()
         cConexion.Close()
 
 
@@ -736,10 +745,10 @@ Module Module1
                             campoActual = campoActual.Trim 'nos cargamos espacios en blanco
                             campoActual = campoActual.Substring(1, campoActual.Length - 2) 'quitamos las comillas
                             campoActual = campoActual.Replace("""""", """") 'Desobligamos a las dobles comillas
-                            campoActual = campoActual.Replace("'", "''") 'Desobligamos a las simples comillas
                             campoActual = campoActual.Replace("|", ControlChars.NewLine) 'Ponemos los saltos de linea de verdad
 
                         End If
+                        campoActual = campoActual.Replace("'", "''") 'Desobligamos a las simples comillas
                         matrizResultado(i) = campoActual
                         i += 1
                     Next

@@ -34,15 +34,16 @@ Public Class ProgramaTests
 
     <Fact>
     Public Sub TrasvasarVaciaLasTablasYCargaLosCsv()
-        Sqlite("INSERT INTO CLIENTES (ID_Cliente, Codigo) VALUES (7, 'VIEJO')")
+        Sqlite("INSERT INTO CLIENTES (ID_Cliente, Codigo) VALUES (7, 'VIEJO'); INSERT INTO CONFIGURACION (Imagen) VALUES ('VIEJO');" _
+            & "INSERT INTO EXT_LISTCOMBO (ID_Ext_ListCombo) VALUES (7)")
         EscribirCsv()
 
         Assert.Equal(0, Ejecutar(True, "Trasvasar", Carpeta, Carpeta))
 
         Assert.Equal(String.Join(vbLf, Ficheros.Select(Function(f) f.Tabla & "|2")), Sqlite(String.Join(" UNION ALL ",
             Ficheros.Select(Function(f) "SELECT '" & f.Tabla & "', COUNT(*) FROM " & f.Tabla))))
-        Assert.Equal("100|Sr. O'Neil; 1|01/02/2024 0:00:00" & vbLf & "200|Sr. O'Neil; 2|02/02/2024 0:00:00",
-                     Sqlite("SELECT ID_Cliente, NombreComercial, FechaBloqueo FROM CLIENTES ORDER BY ID_Cliente"))
+        Assert.Equal("100|Sr. O'Neil; 1|D'Angelo|01/02/2024 0:00:00" & vbLf & "200|Sr. O'Neil; 2|D'Angelo|02/02/2024 0:00:00",
+                     Sqlite("SELECT ID_Cliente, NombreComercial, NombreFiscal, FechaBloqueo FROM CLIENTES ORDER BY ID_Cliente"))
     End Sub
 
     <Fact>
@@ -84,7 +85,7 @@ Public Class ProgramaTests
         For Each f In Ficheros
             File.WriteAllLines(Path.Combine(Carpeta, f.Nombre), {1, 2}.Select(Function(r) String.Join(";",
                 Enumerable.Range(0, f.Campos).Select(Function(i) If(f.Numeros.Contains(i), CStr(r * 100 + i),
-                    If(i = 3, """Sr. O'Neil; " & r & """", r.ToString("00") & "/02/2024"))))))
+                    If(i = 3, """Sr. O'Neil; " & r & """", If(i = 4, "D'Angelo", r.ToString("00") & "/02/2024")))))))
         Next
     End Sub
 
