@@ -250,30 +250,24 @@ Module Module1
         Dim cDirTrabajoPDA As String = Environment.GetCommandLineArgs(3)
         Dim cSQL As String
         Dim nRegistros As Integer
-        Dim cMovil As String
-        Dim cObservaciones As String
+        Dim cFechaBloqueo As String
         Dim cProvincia As String
-        Dim cFechaRecarga As String
-        Dim cUbicacion As String
-        Dim cLVerificacion As String
-        Dim cLPPresion As String
-        Dim cTipoPrueba As String
-        Dim cFechaVencim20a As String
-        Dim cClienteImg As String
+        Dim cFechaOrden As String
+        Dim cFPruebaPrimera As String
+        Dim cFPruebaUltima As String
+        Dim cFUltVerificacion As String
         Dim cFechaUltimaRecarga As String
-        Dim cExtAutomatico As String
         Dim cFechaRealizado As String
         Dim cFVencim_1 As String
         Dim cFVencim_5 As String
         Dim cFVencim_20 As String
         Dim cComando As SqlCeCommand
-        Dim cFechaAltaNueva As String
-        Dim cFechaUltRecarga As String
+        Dim cFechaTaller As String
         Dim cFechaVencRecarga As String
         Select Case cTipo
             Case "Clientes"
                 cProvincia = aListaDatos(14)
-                cObservaciones = CStr(aListaDatos(17) + " 0:00:00")
+                cFechaBloqueo = CStr(aListaDatos(17) + " 0:00:00")
                 cSQL = "INSERT INTO CLIENTES (ID_Cliente,Codigo,CIF_NIF,NombreComercial,NombreFiscal, Provincia, " _
                    & "Codigo_Postal, Poblacion, Direccion, Telefonos, Fax, Movil, Persona_Contacto, Observaciones,Horario, " _
                    & "Bloqueado, MotivoBloqueo, FechaBloqueo, Email, Web, Dia_Cierre, Zona, Numero, Piso, Puerta, Actualizado) " _
@@ -295,7 +289,7 @@ Module Module1
                    & cProvincia & "', '" _
                    & aListaDatos(15) & "', '" _
                    & aListaDatos(16) & "', '" _
-                   & cObservaciones & "', '" _
+                   & cFechaBloqueo & "', '" _
                    & aListaDatos(18) & "', '" _
                    & aListaDatos(19) & "', '" _
                    & aListaDatos(20) & "', '" _
@@ -306,7 +300,7 @@ Module Module1
                    & aListaDatos(25) & "')"
 
             Case "SucursalCli"
-                cMovil = CStr(aListaDatos(19) + " 0:00:00")
+                cFechaBloqueo = CStr(aListaDatos(19) + " 0:00:00")
                 cSQL = "INSERT INTO SucursalCli (ID_Sucursal, ID_Cliente, Nombre, Codigo, Poblacion, Provincia, " _
                     & "Codigo_Postal, Telefonos,Fax, Movil, Direccion, Ruta, Numero, Piso, Puerta, Persona_Contacto, " _
                     & "CIF_NIF, E_mail, Bloqueado, FechaBloqueo, MotivoBloqueo, Observaciones, SucCentral) " _
@@ -330,20 +324,20 @@ Module Module1
                     & aListaDatos(16) & "', '" _
                     & aListaDatos(17) & "', '" _
                     & aListaDatos(18) & "', '" _
-                    & cMovil & "', '" _
+                    & cFechaBloqueo & "', '" _
                     & aListaDatos(20) & "', '" _
                     & aListaDatos(21) & "', '" _
                     & aListaDatos(22) & "')"
 
             Case "Extintores"
-                cUbicacion = CStr(aListaDatos(7) + " 0:00:00")
-                cLVerificacion = CStr(aListaDatos(8) + " 0:00:00")
-                cLPPresion = CStr(aListaDatos(9) + " 0:00:00")
-                cTipoPrueba = CStr(aListaDatos(10) + " 0:00:00")
-                cFechaVencim20a = CStr(aListaDatos(11) + " 0:00:00")
-                cClienteImg = CStr(aListaDatos(19) + " 0:00:00")
+                cFPruebaPrimera = CStr(aListaDatos(7) + " 0:00:00")
+                cFPruebaUltima = CStr(aListaDatos(8) + " 0:00:00")
+                cFVencim_1 = CStr(aListaDatos(9) + " 0:00:00")
+                cFVencim_5 = CStr(aListaDatos(10) + " 0:00:00")
+                cFVencim_20 = CStr(aListaDatos(11) + " 0:00:00")
+                cFUltVerificacion = CStr(aListaDatos(19) + " 0:00:00")
                 cFechaUltimaRecarga = CStr(aListaDatos(24) + " 0:00:00")
-                cExtAutomatico = CStr(aListaDatos(25) + " 0:00:00")
+                cFechaVencRecarga = CStr(aListaDatos(25) + " 0:00:00")
                 cSQL = "INSERT INTO EXTINTORES (ID_Extintor,ID_Cliente,ID_Sucursal,CodSucursal,Cliente, NumPlaca, " _
                     & "Capacidad, FPruebaPrimera, FPruebaUltima, FVencim_1a, FVencim_5a, FVencim_20a, Ruta, " _
                     & "Gaspropelente,Contrasena, Cod_Marca, Marca, ID_Marca, TipoExt, FUltVerificacion, " _
@@ -359,11 +353,11 @@ Module Module1
                     & aListaDatos(4) & "', '" _
                     & aListaDatos(5) & "', " _
                     & aListaDatos(6) & ", '" _
-                    & cUbicacion & "', '" _
-                    & cLVerificacion & "', '" _
-                    & cLPPresion & "', '" _
-                    & cTipoPrueba & "', '" _
-                    & cFechaVencim20a & "', '" _
+                    & cFPruebaPrimera & "', '" _
+                    & cFPruebaUltima & "', '" _
+                    & cFVencim_1 & "', '" _
+                    & cFVencim_5 & "', '" _
+                    & cFVencim_20 & "', '" _
                     & aListaDatos(12) & "', '" _
                     & aListaDatos(13) & "', '" _
                     & aListaDatos(14) & "', '" _
@@ -371,13 +365,13 @@ Module Module1
                     & aListaDatos(16) & "', " _
                     & aListaDatos(17) & ", '" _
                     & aListaDatos(18) & "', '" _
-                    & cClienteImg & "', '" _
+                    & cFUltVerificacion & "', '" _
                     & aListaDatos(20) & "', '" _
                     & aListaDatos(21) & "', '" _
                     & aListaDatos(22) & "', '" _
                     & aListaDatos(23) & "', '" _
                     & cFechaUltimaRecarga & "', '" _
-                    & cExtAutomatico & "', '" _
+                    & cFechaVencRecarga & "', '" _
                     & aListaDatos(26) & "', '" _
                     & aListaDatos(27) & "', '" _
                     & aListaDatos(28) & "', " _
@@ -399,8 +393,8 @@ Module Module1
                     & aListaDatos(44) & "')"
 
             Case "RemesaCli"
-                cFechaRealizado = CStr(aListaDatos(14) + " 0:00:00")
-                cFechaAltaNueva = CStr(aListaDatos(16) + " 0:00:00")
+                cFechaOrden = CStr(aListaDatos(14) + " 0:00:00")
+                cFechaRealizado = CStr(aListaDatos(16) + " 0:00:00")
                 Dim mImporte As Decimal = 0
                 mImporte = aListaDatos(18)
                 cSQL = "INSERT INTO REMESASCLIENTES (ID_RemesaCliente, ID_Remesa, ID_Cliente,ID_Sucursal,Cod_Cliente," _
@@ -422,9 +416,9 @@ Module Module1
                     & aListaDatos(11) & "', " _
                     & aListaDatos(12) & ", '" _
                     & aListaDatos(13) & "', '" _
-                    & cFechaRealizado & "', '" _
+                    & cFechaOrden & "', '" _
                     & aListaDatos(15) & "', '" _
-                    & cFechaAltaNueva & "', '" _
+                    & cFechaRealizado & "', '" _
                     & aListaDatos(17) & "', " _
                     & Str(mImporte) & ", '" _
                     & aListaDatos(19) & "', " _
@@ -433,13 +427,13 @@ Module Module1
                     & aListaDatos(22) & "')"
 
             Case "RemesaExt"
-                cFVencim_1 = CStr(aListaDatos(4) + " 0:00:00")
-                cFVencim_5 = CStr(aListaDatos(5) + " 0:00:00")
-                cFVencim_20 = CStr(aListaDatos(6) + " 0:00:00")
-                cFechaRecarga = CStr(aListaDatos(7) + " 0:00:00")
-                cFechaRealizado = CStr(aListaDatos(8) + " 0:00:00")
-                cFechaUltRecarga = CStr(aListaDatos(19) + " 0:00:00")
-                cFechaVencRecarga = CStr(aListaDatos(28) + " 0:00:00")
+                cFPruebaPrimera = CStr(aListaDatos(4) + " 0:00:00")
+                cFPruebaUltima = CStr(aListaDatos(5) + " 0:00:00")
+                cFVencim_1 = CStr(aListaDatos(6) + " 0:00:00")
+                cFVencim_5 = CStr(aListaDatos(7) + " 0:00:00")
+                cFVencim_20 = CStr(aListaDatos(8) + " 0:00:00")
+                cFechaTaller = CStr(aListaDatos(19) + " 0:00:00")
+                cFechaUltimaRecarga = CStr(aListaDatos(28) + " 0:00:00")
                 cSQL = "INSERT INTO REM_EXTINTORES (ID_RemesaCliente, ID_Extintor, ID_Cliente, NumPlaca, " _
                     & "FPruebaPrimera," _
                     & "FPruebaUltima, FVencim_1a, FVencim_5a, FVencim_20a, ID_Sucursal, " _
@@ -452,11 +446,11 @@ Module Module1
                     & aListaDatos(1) & ", " _
                     & aListaDatos(2) & ", '" _
                     & aListaDatos(3) & "', '" _
+                    & cFPruebaPrimera & "', '" _
+                    & cFPruebaUltima & "', '" _
                     & cFVencim_1 & "', '" _
                     & cFVencim_5 & "', '" _
-                    & cFVencim_20 & "', '" _
-                    & cFechaRecarga & "', '" _
-                    & cFechaRealizado & "', " _
+                    & cFVencim_20 & "', " _
                     & aListaDatos(9) & ", '" _
                     & aListaDatos(10) & "', '" _
                     & aListaDatos(11) & "', " _
@@ -467,7 +461,7 @@ Module Module1
                     & aListaDatos(16) & "', '" _
                     & aListaDatos(17) & "' , '" _
                     & aListaDatos(18) & "', '" _
-                    & cFechaUltRecarga & "', '" _
+                    & cFechaTaller & "', '" _
                     & aListaDatos(20) & "', '" _
                     & aListaDatos(21) & "', '" _
                     & aListaDatos(22) & "', '" _
@@ -476,7 +470,7 @@ Module Module1
                     & aListaDatos(25) & "'," _
                     & aListaDatos(26) & ",'" _
                     & aListaDatos(27) & "' , '" _
-                    & cFechaVencRecarga & "', '" _
+                    & cFechaUltimaRecarga & "', '" _
                     & aListaDatos(29) & "' , '" _
                     & aListaDatos(30) & "' , '" _
                     & aListaDatos(31) & "' , " _
