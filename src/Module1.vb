@@ -251,7 +251,6 @@ Module Module1
         Dim cSQL As String
         Dim nRegistros As Integer
         Dim cFechaBloqueo As String
-        Dim cProvincia As String
         Dim cFechaOrden As String
         Dim cFPruebaPrimera As String
         Dim cFPruebaUltima As String
@@ -266,8 +265,7 @@ Module Module1
         Dim cFechaVencRecarga As String
         Select Case cTipo
             Case "Clientes"
-                cProvincia = aListaDatos(14)
-                cFechaBloqueo = CStr(aListaDatos(17) + " 0:00:00")
+                cFechaBloqueo = aListaDatos(17) + " 0:00:00"
                 cSQL = "INSERT INTO CLIENTES (ID_Cliente,Codigo,CIF_NIF,NombreComercial,NombreFiscal, Provincia, " _
                    & "Codigo_Postal, Poblacion, Direccion, Telefonos, Fax, Movil, Persona_Contacto, Observaciones,Horario, " _
                    & "Bloqueado, MotivoBloqueo, FechaBloqueo, Email, Web, Dia_Cierre, Zona, Numero, Piso, Puerta, Actualizado) " _
@@ -286,7 +284,7 @@ Module Module1
                    & aListaDatos(11) & "', '" _
                    & aListaDatos(12) & "', '" _
                    & aListaDatos(13) & "', '" _
-                   & cProvincia & "', '" _
+                   & aListaDatos(14) & "', '" _
                    & aListaDatos(15) & "', '" _
                    & aListaDatos(16) & "', '" _
                    & cFechaBloqueo & "', '" _
@@ -300,7 +298,7 @@ Module Module1
                    & aListaDatos(25) & "')"
 
             Case "SucursalCli"
-                cFechaBloqueo = CStr(aListaDatos(19) + " 0:00:00")
+                cFechaBloqueo = aListaDatos(19) + " 0:00:00"
                 cSQL = "INSERT INTO SucursalCli (ID_Sucursal, ID_Cliente, Nombre, Codigo, Poblacion, Provincia, " _
                     & "Codigo_Postal, Telefonos,Fax, Movil, Direccion, Ruta, Numero, Piso, Puerta, Persona_Contacto, " _
                     & "CIF_NIF, E_mail, Bloqueado, FechaBloqueo, MotivoBloqueo, Observaciones, SucCentral) " _
@@ -330,14 +328,14 @@ Module Module1
                     & aListaDatos(22) & "')"
 
             Case "Extintores"
-                cFPruebaPrimera = CStr(aListaDatos(7) + " 0:00:00")
-                cFPruebaUltima = CStr(aListaDatos(8) + " 0:00:00")
-                cFVencim_1 = CStr(aListaDatos(9) + " 0:00:00")
-                cFVencim_5 = CStr(aListaDatos(10) + " 0:00:00")
-                cFVencim_20 = CStr(aListaDatos(11) + " 0:00:00")
-                cFUltVerificacion = CStr(aListaDatos(19) + " 0:00:00")
-                cFechaUltimaRecarga = CStr(aListaDatos(24) + " 0:00:00")
-                cFechaVencRecarga = CStr(aListaDatos(25) + " 0:00:00")
+                cFPruebaPrimera = aListaDatos(7) + " 0:00:00"
+                cFPruebaUltima = aListaDatos(8) + " 0:00:00"
+                cFVencim_1 = aListaDatos(9) + " 0:00:00"
+                cFVencim_5 = aListaDatos(10) + " 0:00:00"
+                cFVencim_20 = aListaDatos(11) + " 0:00:00"
+                cFUltVerificacion = aListaDatos(19) + " 0:00:00"
+                cFechaUltimaRecarga = aListaDatos(24) + " 0:00:00"
+                cFechaVencRecarga = aListaDatos(25) + " 0:00:00"
                 cSQL = "INSERT INTO EXTINTORES (ID_Extintor,ID_Cliente,ID_Sucursal,CodSucursal,Cliente, NumPlaca, " _
                     & "Capacidad, FPruebaPrimera, FPruebaUltima, FVencim_1a, FVencim_5a, FVencim_20a, Ruta, " _
                     & "Gaspropelente,Contrasena, Cod_Marca, Marca, ID_Marca, TipoExt, FUltVerificacion, " _
@@ -393,8 +391,8 @@ Module Module1
                     & aListaDatos(44) & "')"
 
             Case "RemesaCli"
-                cFechaOrden = CStr(aListaDatos(14) + " 0:00:00")
-                cFechaRealizado = CStr(aListaDatos(16) + " 0:00:00")
+                cFechaOrden = aListaDatos(14) + " 0:00:00"
+                cFechaRealizado = aListaDatos(16) + " 0:00:00"
                 Dim mImporte As Decimal = 0
                 mImporte = aListaDatos(18)
                 cSQL = "INSERT INTO REMESASCLIENTES (ID_RemesaCliente, ID_Remesa, ID_Cliente,ID_Sucursal,Cod_Cliente," _
@@ -427,13 +425,13 @@ Module Module1
                     & aListaDatos(22) & "')"
 
             Case "RemesaExt"
-                cFPruebaPrimera = CStr(aListaDatos(4) + " 0:00:00")
-                cFPruebaUltima = CStr(aListaDatos(5) + " 0:00:00")
-                cFVencim_1 = CStr(aListaDatos(6) + " 0:00:00")
-                cFVencim_5 = CStr(aListaDatos(7) + " 0:00:00")
-                cFVencim_20 = CStr(aListaDatos(8) + " 0:00:00")
-                cFechaTaller = CStr(aListaDatos(19) + " 0:00:00")
-                cFechaUltimaRecarga = CStr(aListaDatos(28) + " 0:00:00")
+                cFPruebaPrimera = aListaDatos(4) + " 0:00:00"
+                cFPruebaUltima = aListaDatos(5) + " 0:00:00"
+                cFVencim_1 = aListaDatos(6) + " 0:00:00"
+                cFVencim_5 = aListaDatos(7) + " 0:00:00"
+                cFVencim_20 = aListaDatos(8) + " 0:00:00"
+                cFechaTaller = aListaDatos(19) + " 0:00:00"
+                cFechaUltimaRecarga = aListaDatos(28) + " 0:00:00"
                 cSQL = "INSERT INTO REM_EXTINTORES (ID_RemesaCliente, ID_Extintor, ID_Cliente, NumPlaca, " _
                     & "FPruebaPrimera," _
                     & "FPruebaUltima, FVencim_1a, FVencim_5a, FVencim_20a, ID_Sucursal, " _
@@ -478,7 +476,7 @@ Module Module1
 
             Case "Inciden"
                 Dim cFecha As String
-                cFecha = CStr(aListaDatos(12) + " 0:00:00")
+                cFecha = aListaDatos(12) + " 0:00:00"
                 cSQL = "INSERT INTO EXT_INCIDENCIAS (ID_Incidencia, ID_RemesaCliente, ID_Cliente, ID_Extintor," _
                 & "NumPlaca, ID_TipoExt, ID_Comprobacion, Cod_Comprobacion, " _
                 & " ID_Respuesta, Cod_Respuesta,Respuesta, Prioridad, Fecha, Observaciones" _
