@@ -71,13 +71,13 @@ Module Module1
             'AHORA EL CSV DE EXTINTORES:
             cTabla = "Extintores"
             listaDatos = Nothing
-            Dim cReaderSucursalExtin As New System.IO.StreamReader(cFichExtintoresPDA, System.Text.Encoding.Default)
-            cLinea = cReaderSucursalExtin.ReadLine()
+            Dim cReaderExtintores As New System.IO.StreamReader(cFichExtintoresPDA, System.Text.Encoding.Default)
+            cLinea = cReaderExtintores.ReadLine()
             While String.IsNullOrEmpty(cLinea) = False
                 listaDatos = LineaCsvToArray(";"c, cLinea)
                 'ahora escribimos los datos en la tabla de la PDA:
                 EscribeDatosCliente(listaDatos, "Extintores")
-                cLinea = cReaderSucursalExtin.ReadLine()
+                cLinea = cReaderExtintores.ReadLine()
 
             End While
 
@@ -200,31 +200,31 @@ Module Module1
             'AHORA EL CSV DE CONFIGURACION:
             cTabla = "Configuracion"
             listaDatos = Nothing
-            Dim Reader As New System.IO.StreamReader(cFichConfiguracion, System.Text.Encoding.Default)
-            cLinea = Reader.ReadLine()
+            Dim cReaderConfiguracion As New System.IO.StreamReader(cFichConfiguracion, System.Text.Encoding.Default)
+            cLinea = cReaderConfiguracion.ReadLine()
             While String.IsNullOrEmpty(cLinea) = False
                 listaDatos = LineaCsvToArray(";"c, cLinea)
                 'ahora escribimos los datos en la tabla de la PDA:
                 EscribeDatosCliente(listaDatos, "Configuracion")
-                cLinea = Reader.ReadLine()
+                cLinea = cReaderConfiguracion.ReadLine()
             End While
 
             'AHORA EL CSV DE EXT_LISTCOMBO
             cTabla = "EXT_LISTCOMBO"
             listaDatos = Nothing
-            Dim ReaderListCombo As New System.IO.StreamReader(cFichExt_ListCombo, System.Text.Encoding.Default)
-            cLinea = ReaderListCombo.ReadLine()
+            Dim cReaderListCombo As New System.IO.StreamReader(cFichExt_ListCombo, System.Text.Encoding.Default)
+            cLinea = cReaderListCombo.ReadLine()
             While String.IsNullOrEmpty(cLinea) = False
                 listaDatos = LineaCsvToArray(";"c, cLinea)
                 'ahora escribimos los datos en la tabla de la PDA:
                 EscribeDatosCliente(listaDatos, "EXT_LISTCOMBO")
-                cLinea = ReaderListCombo.ReadLine()
+                cLinea = cReaderListCombo.ReadLine()
             End While
 
             MsgBox("Proceso finalizado")
             cReader.Close()
             cReaderSucursal.Close()
-            cReaderSucursalExtin.Close()
+            cReaderExtintores.Close()
             cReaderRemesasCli.Close()
             cReaderRemesasExt.Close()
             cReaderPlanIncidencias.Close()
@@ -234,8 +234,8 @@ Module Module1
             cReaderAgentGrupo.Close()
             cReaderTipos.Close()
             cReaderMarcas.Close()
-            Reader.Close()
-            ReaderListCombo.Close()
+            cReaderConfiguracion.Close()
+            cReaderListCombo.Close()
 
 
         Catch ex As Exception
@@ -905,7 +905,7 @@ Module Module1
                                      & "FROM REM_EXTINTORES WHERE F_Taller IS NOT NULL AND F_Taller<>'01/01/1900 0:00:00'", cConexionB)
 
         cReaderDatosB = cCmdDatosB.ExecuteReader()
-        Dim cWriter As New System.IO.StreamWriter(cFichRemPDA, False, System.Text.Encoding.Default)
+        Dim cWriterRemesas As New System.IO.StreamWriter(cFichRemPDA, False, System.Text.Encoding.Default)
         ReDim row(cReaderDatosB.FieldCount)
         Dim camposALeer() As String
         While cReaderDatosB.Read()
@@ -915,9 +915,9 @@ Module Module1
                 camposALeer(i) = (row(i).ToString())
             Next
             cLinea = ToLineaCsv(";"c, camposALeer)
-            cWriter.Write(cLinea)
+            cWriterRemesas.Write(cLinea)
         End While
-        cWriter.Close()
+        cWriterRemesas.Close()
         cReaderDatosB.Close()
         cCmdDatosB.Dispose()
 
@@ -930,7 +930,7 @@ Module Module1
                 & " Ubicacion, Observaciones, NumPlaca FROM EXTINTORES " _
                 & "WHERE Actualizado='T'", cConexionB)
         cReaderDatosB = cCmdDatosB.ExecuteReader()
-        Dim cWriter4 As New System.IO.StreamWriter(cFichExtPDA, False, System.Text.Encoding.Default)
+        Dim cWriterExtintores As New System.IO.StreamWriter(cFichExtPDA, False, System.Text.Encoding.Default)
 
         ReDim row(cReaderDatosB.FieldCount)
         While cReaderDatosB.Read()
@@ -940,9 +940,9 @@ Module Module1
                 camposALeer(i) = (row(i).ToString())
             Next
             cLinea = ToLineaCsv(";"c, camposALeer)
-            cWriter4.Write(cLinea)
+            cWriterExtintores.Write(cLinea)
         End While
-        cWriter4.Close()
+        cWriterExtintores.Close()
         cReaderDatosB.Close()
         cCmdDatosB.Dispose()
 
@@ -951,7 +951,7 @@ Module Module1
 
         cCmdDatosB = New SqlCeCommand("SELECT * FROM EXT_Incidencias WHERE ID_Incidencia>900000", cConexionB)
         cReaderDatosB = cCmdDatosB.ExecuteReader()
-        Dim cWriter5 As New System.IO.StreamWriter(cFichIncPDA, False, System.Text.Encoding.Default)
+        Dim cWriterIncidencias As New System.IO.StreamWriter(cFichIncPDA, False, System.Text.Encoding.Default)
         ReDim row(cReaderDatosB.FieldCount)
         While cReaderDatosB.Read()
             ColCount = cReaderDatosB.GetValues(row)
@@ -960,9 +960,9 @@ Module Module1
                 camposALeer(i) = (row(i).ToString())
             Next
             cLinea = ToLineaCsv(";"c, camposALeer)
-            cWriter5.Write(cLinea)
+            cWriterIncidencias.Write(cLinea)
         End While
-        cWriter5.Close()
+        cWriterIncidencias.Close()
         cReaderDatosB.Close()
         cCmdDatosB.Dispose()
 
@@ -972,7 +972,7 @@ Module Module1
 
         cCmdDatosB = New SqlCeCommand("SELECT * FROM CLIENTES WHERE Codigo='0' OR Actualizado='T'", cConexionB)
         cReaderDatosB = cCmdDatosB.ExecuteReader()
-        Dim cWriterC As New System.IO.StreamWriter(cFichClientesPDA, False, System.Text.Encoding.Default)
+        Dim cWriterClientes As New System.IO.StreamWriter(cFichClientesPDA, False, System.Text.Encoding.Default)
         ReDim row(cReaderDatosB.FieldCount)
         While cReaderDatosB.Read()
             ColCount = cReaderDatosB.GetValues(row)
@@ -981,9 +981,9 @@ Module Module1
                 camposALeer(i) = (row(i).ToString())
             Next
             cLinea = ToLineaCsv(";"c, camposALeer)
-            cWriterC.Write(cLinea)
+            cWriterClientes.Write(cLinea)
         End While
-        cWriterC.Close()
+        cWriterClientes.Close()
         cReaderDatosB.Close()
         cCmdDatosB.Dispose()
         cCmdDatosB = Nothing
@@ -994,7 +994,7 @@ Module Module1
 
         cCmdDatosB = New SqlCeCommand("SELECT * FROM SucursalCli WHERE NuevaSuc='T' OR Actualizado='T'", cConexionB)
         cReaderDatosB = cCmdDatosB.ExecuteReader()
-        Dim cWriter2 As New System.IO.StreamWriter(cFichSucCliPDA, False, System.Text.Encoding.Default)
+        Dim cWriterSucursales As New System.IO.StreamWriter(cFichSucCliPDA, False, System.Text.Encoding.Default)
         ReDim row(cReaderDatosB.FieldCount)
         While cReaderDatosB.Read()
             ColCount = cReaderDatosB.GetValues(row)
@@ -1003,9 +1003,9 @@ Module Module1
                 camposALeer(i) = (row(i).ToString())
             Next
             cLinea = ToLineaCsv(";"c, camposALeer)
-            cWriter2.Write(cLinea)
+            cWriterSucursales.Write(cLinea)
         End While
-        cWriter2.Close()
+        cWriterSucursales.Close()
         cReaderDatosB.Close()
         cCmdDatosB.Dispose()
 
@@ -1014,7 +1014,7 @@ Module Module1
         Dim cFichNuevExt As String = cDirImportacionPDA & "\" & "NuevExtintores.csv"
         cCmdDatosB = New SqlCeCommand("SELECT * FROM EXTINTORES WHERE AltaNueva='T' OR Actualizado='T' OR Baja='T'", cConexionB)
         cReaderDatosB = cCmdDatosB.ExecuteReader()
-        Dim cWriter3 As New System.IO.StreamWriter(cFichNuevExt, False, System.Text.Encoding.Default)
+        Dim cWriterNuevExt As New System.IO.StreamWriter(cFichNuevExt, False, System.Text.Encoding.Default)
         ReDim row(cReaderDatosB.FieldCount)
         While cReaderDatosB.Read()
             ColCount = cReaderDatosB.GetValues(row)
@@ -1023,9 +1023,9 @@ Module Module1
                 camposALeer(i) = (row(i).ToString())
             Next
             cLinea = ToLineaCsv(";"c, camposALeer)
-            cWriter3.Write(cLinea)
+            cWriterNuevExt.Write(cLinea)
         End While
-        cWriter3.Close()
+        cWriterNuevExt.Close()
         cReaderDatosB.Close()
         cCmdDatosB.Dispose()
         cConexionB.Close()
