@@ -809,11 +809,11 @@ Module Module1
                             existField = True
                         End If
                         'Iniciamos la detección de un salto de linea
-                        chrActual = Char.ConvertFromUtf32(&HA)
+                        chrActual = ControlChars.Lf
                         If (cadenaActual.IndexOf(chrActual) <> -1) Then
                             existField = True
                         End If
-                        chrActual = Char.ConvertFromUtf32(&HD)
+                        chrActual = ControlChars.Cr
                         If (cadenaActual.IndexOf(chrActual) <> -1) Then
                             existField = True
                         End If
